@@ -23,10 +23,10 @@ Public Class Encoding
             'DESCryptoServiceProviderオブジェクトの作成
             Dim des As New DESCryptoServiceProvider()
 
-            'キーをSaltに变更
+            'キーをSaltに変更
             des.Key = ResizeBytesArray(bytesSalt, des.Key.Length)
 
-            'IVをSaltに变更
+            'IVをSaltに変更
             des.IV = ResizeBytesArray(bytesSalt, des.IV.Length)
 
             '暗号化する
@@ -63,10 +63,10 @@ Public Class Encoding
             'DESCryptoServiceProviderオブジェクトの作成
             Dim des As New DESCryptoServiceProvider()
 
-            'キーをSaltに变更
+            'キーをSaltに変更
             des.Key = ResizeBytesArray(bytesSalt, des.Key.Length)
 
-            'IVをSaltに变更
+            'IVをSaltに変更
             des.IV = ResizeBytesArray(bytesSalt, des.IV.Length)
 
 
