@@ -31,9 +31,9 @@ Public Class Encoding
 
             '暗号化する
             Dim encStream As New MemoryStream()
-            Dim desdencrypt As ICryptoTransform = des.CreateEncryptor()
+            Dim encryptor As ICryptoTransform = des.CreateEncryptor()
             Dim cryptStream As New CryptoStream( _
-                encStream, desdencrypt, CryptoStreamMode.Write)
+                encStream, encryptor, CryptoStreamMode.Write)
             cryptStream.Write(bytesStr, 0, bytesStr.Length)
             cryptStream.FlushFinalBlock()
             Dim bytesEncStr As Byte() = encStream.ToArray()
@@ -73,9 +73,9 @@ Public Class Encoding
             '復号化する
             Dim bytesStr As Byte() = Convert.FromBase64String(str)
             Dim decStream As New MemoryStream(bytesStr)
-            Dim desdencrypt As ICryptoTransform = des.CreateDecryptor()
+            Dim decryptor As ICryptoTransform = des.CreateDecryptor()
             Dim cryptStream As New CryptoStream( _
-                decStream, desdencrypt, CryptoStreamMode.Read)
+                decStream, decryptor, CryptoStreamMode.Read)
             Dim sr As New StreamReader(cryptStream, System.Text.Encoding.UTF8)
             Dim decryptedStr As String = sr.ReadToEnd()
             sr.Close()
