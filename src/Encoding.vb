@@ -114,7 +114,7 @@ Public Class Encoding
                 Dim i, j As Integer
                 j = 0
                 For i = 0 To bytes.Length - 1
-                    newBytes(j) = CType(newBytes(j) Xor bytes(i), Byte)
+                    newBytes(j) = newBytes(j) Xor bytes(i)
                     j += 1
                     If j >= newBytes.Length Then j = 0
                 Next i
